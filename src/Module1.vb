@@ -11,7 +11,7 @@ Module Module1
         Dim SelfInfo As System.Reflection.Assembly = _
         System.Reflection.Assembly.GetExecutingAssembly
         Dim SelfFile As String = _
-        System.IO.Path.GetDirectoryName(SelfInfo.GetName().CodeBase)
+        System.IO.Path.GetDirectoryName(SelfInfo.Location)
         Dim PimFile = "\pim.vol"
         Dim PimBakFile = SelfFile + PimFile
         ' Pim.vol is looked up at the device root. Its absence is treated as an unsupported

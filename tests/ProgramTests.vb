@@ -11,6 +11,9 @@ Public Class ProgramTests
     Private ReadOnly AppDir As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly PimFile As String = "/pim.vol"
     Private ReadOnly BakFile As String = Path.Combine(AppDir, "pim.vol")
+    Private ReadOnly Old As Byte() = {1, 2, 3}
+    Private ReadOnly Bak As Byte() = {4, 5, 6}
+    Private Const RestoreQuestion As String = "バックアップされたpim.volが存在しています。"
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each f In Directory.GetFiles("/", "pim*.vol").Concat(Directory.GetFiles(AppDir, "pim*.vol"))
@@ -73,5 +76,49 @@ Public Class ProgramTests
         Dim output = Run("Return")
         Assert.Equal({"対応したWindows Mobile端末ではありません。"}, Messages(output))
         Assert.Empty(PimFiles())
+    End Sub
+
+    <Fact>
+    Public Sub BackupCopiesPimVolBesideTheProgramOnlyAfterYes()
+        File.WriteAllBytes(PimFile, Old)
+        Assert.Equal({"pim.volのバックアップを開始してよろしいですか？"}, Messages(Run("n")))
+        Assert.False(File.Exists(BakFile))
+        Assert.Equal({"pim.volのバックアップを開始してよろしいですか？", "pim.volのバックアップが完了しました。"},
+                     Messages(Run("y", "Return")))
+        Assert.Equal(Old, File.ReadAllBytes(BakFile))
+        Assert.Equal(Old, File.ReadAllBytes(PimFile))
+    End Sub
+
+    <Fact>
+    Public Sub RestoreSwapsInTheBackupAndKeepsBothUnderOneStamp()
+        File.WriteAllBytes(PimFile, Old)
+        File.WriteAllBytes(BakFile, Bak)
+        Assert.Equal({RestoreQuestion}, Messages(Run("n")))
+        Assert.Equal(Old, File.ReadAllBytes(PimFile))
+        Assert.Equal(Bak, File.ReadAllBytes(BakFile))
+
+        Dim before = DateTime.Now.ToString("yyyyMMddHHmm")
+        Dim output = Run("y", "Return", "n")
+        Dim after = DateTime.Now.ToString("yyyyMMddHHmm")
+        Assert.Equal({RestoreQuestion, "pim.volの復元が完了しました。", "復元したpim.volを適用するには再起動が必要です。"},
+                     Messages(output))
+        Dim stamp = Path.GetFileName(Directory.GetFiles("/", "pim-org-*.vol").Single()).Substring(8, 12)
+        Assert.Contains(stamp, {before, after})
+        Assert.Equal(Old, File.ReadAllBytes("/pim-org-" & stamp & ".vol"))
+        Assert.Equal(Bak, File.ReadAllBytes(Path.Combine(AppDir, "pim-bak-" & stamp & ".vol")))
+        Assert.Equal(Bak, File.ReadAllBytes(PimFile))
+        Assert.False(File.Exists(BakFile))
+    End Sub
+
+    <Fact>
+    Public Sub RestoreOntoAnExistingStampShowsTheErrorAndChangesNothing()
+        File.WriteAllBytes(PimFile, Old)
+        File.WriteAllBytes(BakFile, Bak)
+        For Each later In {0, 1}
+            File.WriteAllBytes("/pim-org-" & DateTime.Now.AddMinutes(later).ToString("yyyyMMddHHmm") & ".vol", Old)
+        Next
+        Assert.Equal({RestoreQuestion, "予期しないエラーが発生しました。"}, Messages(Run("y", "Return")))
+        Assert.Equal(Old, File.ReadAllBytes(PimFile))
+        Assert.Equal(Bak, File.ReadAllBytes(BakFile))
     End Sub
 End Class
