@@ -102,6 +102,7 @@ Public Class ProgramTests
         Dim after = DateTime.Now.ToString("yyyyMMddHHmm")
         Assert.Equal({RestoreQuestion, "pim.volの復元が完了しました。", "復元したpim.volを適用するには再起動が必要です。"},
                      Messages(output))
+        Assert.DoesNotContain("Power", output)
         Dim stamp = Path.GetFileName(Directory.GetFiles("/", "pim-org-*.vol").Single()).Substring(8, 12)
         Assert.Contains(stamp, {before, after})
         Assert.Equal(Old, File.ReadAllBytes("/pim-org-" & stamp & ".vol"))
@@ -120,5 +121,14 @@ Public Class ProgramTests
         Assert.Equal({RestoreQuestion, "予期しないエラーが発生しました。"}, Messages(Run("y", "Return")))
         Assert.Equal(Old, File.ReadAllBytes(PimFile))
         Assert.Equal(Bak, File.ReadAllBytes(BakFile))
+    End Sub
+
+    <Fact>
+    Public Sub YesAtTheResetQuestionAsksTheDeviceForAForcedReset()
+        File.WriteAllBytes(PimFile, Old)
+        File.WriteAllBytes(BakFile, Bak)
+        Dim output = Run("y", "Return", "y")
+        Assert.Equal(3, Messages(output).Length)
+        Assert.Matches("PowerPolicyNotify\(3, 1\)\r?\n(.*\n)*SetSystemPowerState\(NULL, 0x800000, 0x1000\)", output)
     End Sub
 End Class
