@@ -16,7 +16,7 @@ Public Class ProgramTests
     Private Const RestoreQuestion As String = "バックアップされたpim.volが存在しています。"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each f In Directory.GetFiles("/", "pim*.vol").Concat(Directory.GetFiles(AppDir, "pim*.vol"))
+        For Each f In PimFiles()
             File.Delete(f)
         Next
     End Sub
