@@ -48,10 +48,16 @@ Module Module1
                             newName += tempName
                         Next
                         ' Pim.vol must be moved aside before the copy, because File.Copy without
-                        ' overwrite fails when the destination exists. If a later step throws, the
-                        ' original stays under its new name and only the generic error is shown.
+                        ' overwrite fails when the destination exists. If the copy fails, its partial
+                        ' file is removed and the original is moved back before the error is shown.
                         System.IO.File.Move(PimFile, "\pim-org-" & newName & ".vol")
-                        System.IO.File.Copy(PimBakFile, PimFile)
+                        Try
+                            System.IO.File.Copy(PimBakFile, PimFile)
+                        Catch
+                            System.IO.File.Delete(PimFile)
+                            System.IO.File.Move("\pim-org-" & newName & ".vol", PimFile)
+                            Throw
+                        End Try
                         ' Renaming the backup last means the next run finds no backup and offers a
                         ' fresh backup instead of another restore.
                         System.IO.File.Move(PimBakFile, _

@@ -14,6 +14,8 @@ Public Class ProgramTests
     Private ReadOnly Old As Byte() = {1, 2, 3}
     Private ReadOnly Bak As Byte() = {4, 5, 6}
     Private Const RestoreQuestion As String = "バックアップされたpim.volが存在しています。"
+    ' The 1 KiB blocks that the program may write to one file; a small number leaves it short of storage.
+    Private Blocks As String = "unlimited"
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each f In PimFiles()
@@ -23,8 +25,9 @@ Public Class ProgramTests
 
     ' Runs the program, presses one key in each dialog, waits for it to end and returns what it printed.
     Private Function Run(ParamArray keys() As String) As String
-        Dim info As New ProcessStartInfo("mono", "--trace=M:Microsoft.VisualBasic.Interaction:MsgBox """ &
-                                         Path.Combine(AppDir, "Pim2hw3.exe") & """")
+        Dim info As New ProcessStartInfo("sh", "-c ""trap '' XFSZ; ulimit -f " & Blocks &
+                                         "; exec mono --trace=M:Microsoft.VisualBasic.Interaction:MsgBox '" &
+                                         Path.Combine(AppDir, "Pim2hw3.exe") & "'""")
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         info.StandardOutputEncoding = Encoding.UTF8
@@ -112,8 +115,17 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub RestoreOntoAnExistingStampShowsTheErrorAndChangesNothing()
+    Public Sub RestoreShortOfStorageOrOntoAnExistingStampShowsTheErrorAndChangesNothing()
         File.WriteAllBytes(PimFile, Old)
+        Dim large = New Byte(8191) {}
+        File.WriteAllBytes(BakFile, large)
+        Blocks = "4"
+        Assert.Equal({RestoreQuestion, "予期しないエラーが発生しました。"}, Messages(Run("y", "Return")))
+        Assert.Equal(Old, File.ReadAllBytes(PimFile))
+        Assert.Equal(large, File.ReadAllBytes(BakFile))
+        Assert.Empty(Directory.GetFiles("/", "pim-org-*.vol"))
+
+        Blocks = "unlimited"
         File.WriteAllBytes(BakFile, Bak)
         For Each later In {0, 1}
             File.WriteAllBytes("/pim-org-" & DateTime.Now.AddMinutes(later).ToString("yyyyMMddHHmm") & ".vol", Old)
