@@ -141,12 +141,11 @@ Module Module1
             'Requests that the system always remain in PPN_UNATTENDEDMODE
             Dim result As Boolean _
               = PowerPolicyNotify( _
-              CType(PPN_Message.PPN_UNATTENDEDMODE, Integer), _
-              CType(1, Integer))
+              PPN_Message.PPN_UNATTENDEDMODE, 1)
 
             Dim stateResult As Integer = SetSystemPowerState(Nothing, _
-                    CType(PowerStates.POWER_STATE_ON, Integer), _
-                    CType(PowerRequirement.POWER_FORCE, Integer))
+                    PowerStates.POWER_STATE_ON, _
+                    PowerRequirement.POWER_FORCE)
         End Sub
 
         'コールドスタート（メモリ－ROM 間コピーを含む再起動処理）
@@ -154,14 +153,12 @@ Module Module1
             'Requests that the system always remain in PPN_UNATTENDEDMODE
             Dim result As Boolean _
               = PowerPolicyNotify( _
-              CType(PPN_Message.PPN_UNATTENDEDMODE, _
-              Integer), CType(1, Integer))
+              PPN_Message.PPN_UNATTENDEDMODE, 1)
 
             ' POWER_FORCE requests the reset without waiting on applications.
             Dim stateResult As Integer = SetSystemPowerState(Nothing, _
-                    CType(PowerStates.POWER_STATE_RESET, _
-                    Integer), CType(PowerRequirement.POWER_FORCE, _
-                     Integer))
+                    PowerStates.POWER_STATE_RESET, _
+                    PowerRequirement.POWER_FORCE)
         End Sub
     End Class
 End Module
