@@ -37,13 +37,12 @@ Module Module1
                                                      dt.Day.ToString, _
                                                      dt.Hour.ToString, _
                                                      dt.Minute.ToString}
-                        Dim Dates As String() = datesets
                         Dim tempName As String
                         Dim newName As String = ""
                         ' Single-digit parts are zero-padded, so month 3 becomes "03" and the name
                         ' is always yyyyMMddHHmm, 12 digits. Two restores in the same minute
                         ' produce the same name, and File.Move then fails into the catch.
-                        For Each tempName In Dates
+                        For Each tempName In datesets
                             If tempName.Length = 1 Then tempName = "0" & tempName
                             newName += tempName
                         Next
