@@ -10,10 +10,10 @@ Module Module1
         Dim AppName As String = "Pim2hw3"
         Dim SelfInfo As System.Reflection.Assembly = _
         System.Reflection.Assembly.GetExecutingAssembly
-        Dim SelfFile As String = _
+        Dim SelfFolder As String = _
         System.IO.Path.GetDirectoryName(SelfInfo.Location)
         Dim PimFile = "\pim.vol"
-        Dim PimBakFile = SelfFile + PimFile
+        Dim PimBakFile = SelfFolder + PimFile
         ' Pim.vol is looked up at the device root. Its absence is treated as an unsupported
         ' device.
         If Not (System.IO.File.Exists(PimFile)) Then
@@ -60,7 +60,7 @@ Module Module1
                         ' Renaming the backup last means the next run finds no backup and offers a
                         ' fresh backup instead of another restore.
                         System.IO.File.Move(PimBakFile, _
-                                            SelfFile & "\pim-bak-" & newName & ".vol")
+                                            SelfFolder & "\pim-bak-" & newName & ".vol")
                         MsgBox("pim.volの復元が完了しました。" & vbCrLf & _
                                "オリジナルとバックアップしたpim.volはそれぞれリネームし" & _
                                "て保存されていますので、不要な場合は別途削除してください。", _
